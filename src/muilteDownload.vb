@@ -212,7 +212,7 @@ Public Class MuilteDownload
                             httpe.SendChunked = True
                         End If
 
-                        httpe.UserAgent = UA
+                        httpe.UserAgent = DownloadUA
                         httpe.Referer = strrefurl
                         httpe.KeepAlive = True
                         httpe.Timeout = 10000 ' 10秒超时
@@ -264,7 +264,7 @@ Public Class MuilteDownload
                                     file_stream.Seek(0, SeekOrigin.End)
                                     hp = New HttpProc(mod_url, cl)
                                     httpe = hp.CreateRequest
-                                    httpe.UserAgent = UA
+                                    httpe.UserAgent = DownloadUA
                                     httpe.Referer = strrefurl
                                     httpe.KeepAlive = True
                                     httpe.Method = "GET"
