@@ -253,7 +253,10 @@ Public Class MuilteDownload
                                         If httper IsNot Nothing Then httper.Close()
                                         File.Delete(filename)
                                         file_stream = New FileStream(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
-
+                                        SyncLock xxxx
+                                            readcount = readcount - rd_len
+                                        End SyncLock
+                                        rd_len = 0
                                     End If
                                     ' A part the same size as the reply is complete, so the
                                     ' download is skipped.
@@ -277,11 +280,7 @@ Public Class MuilteDownload
                                     ' A start past the block's end means the part is already
                                     ' complete.
                                     If rang_statr > rang_end Then GoTo down_length_eq '如果超过结尾了就跳出
-                                    If rang_statr = rang_end Then
-                                        httpe.AddRange(rang_statr)
-                                    Else
-                                        httpe.AddRange(rang_statr, rang_end)
-                                    End If
+                                    httpe.AddRange(rang_statr, rang_end)
 
                                     httper = httpe.GetResponse
                                     ' Only 206 counts as a usable ranged reply. A chunked 302
