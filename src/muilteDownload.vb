@@ -74,6 +74,9 @@ Public Class MuilteDownload
             ReDim autorest(0 To threadNum - 1)
             ReDim threads(0 To threadNum - 1)
             download = True
+            ' Reset once, before any worker counts into them.
+            readcount = 0
+            seekcount = 0
             For i = 0 To threadNum - 1
                 Dim auto As New Threading.AutoResetEvent(False)
                 autorest(i) = auto
@@ -157,8 +160,6 @@ Public Class MuilteDownload
     Dim al As New ArrayList()
     Dim mapindex As Integer
     Function MultiDownload(ByVal m As System.Threading.AutoResetEvent) As Boolean
-        readcount = 0
-        seekcount = 0
         Dim xret As Boolean = False
         Dim filename As String '保存的临时的文件名称
         Dim mod_url As String ' 当前请求的地址
