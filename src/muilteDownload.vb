@@ -14,7 +14,7 @@ Public Class MuilteDownload
     Public savepath, url, strrefurl As String
     Public res As String
     Public block As Integer
-    Public blocksize As Integer 'block大小
+    Public blocksize As Long 'block大小
     Public filebytes() As Byte '文件byte数组
     Public alen As Long ' 文件长度
     Public threadNum As Integer = 5 '开5个线程
@@ -173,7 +173,7 @@ Public Class MuilteDownload
         Dim hp As HttpProc
         Dim index_redirect As Integer
         Dim i As Integer
-        Dim rang_statr, rang_end As Integer
+        Dim rang_statr, rang_end As Long
         Dim hasData As Boolean
         Dim rd_len As Long
         Dim ContentLength As Long
@@ -241,13 +241,15 @@ Public Class MuilteDownload
                         End SyncLock
 
                         If IO.File.Exists(filename) = True AndAlso rd_len > 0 Then '如果临时文件存在那么已读取的大小就应该不能为0
+                            ' The reply's length is kept before the reply is closed.
+                            ContentLength = httper.ContentLength
                             If httpe IsNot Nothing Then httpe.Abort() ' 释放http 连接
                             If httper IsNot Nothing Then httper.Close()
                             For i = 0 To 2
                                 Try
                                     ' A part larger than the server's reply is deleted and started
                                     ' again empty.
-                                    If rd_len > httper.ContentLength AndAlso httper.ContentLength > 0 Then
+                                    If rd_len > ContentLength AndAlso ContentLength > 0 Then
                                         '防止本地文件大于文件大小,会卡死
                                         If file_stream IsNot Nothing Then file_stream.Close()
                                         If httpe IsNot Nothing Then httpe.Abort()
@@ -261,7 +263,7 @@ Public Class MuilteDownload
                                     End If
                                     ' A part the same size as the reply is complete, so the
                                     ' download is skipped.
-                                    If rd_len = httper.ContentLength AndAlso rd_len > 0 AndAlso httper.ContentLength > 0 Then
+                                    If rd_len = ContentLength AndAlso rd_len > 0 AndAlso ContentLength > 0 Then
                                         ' 如果本地文件跟返回的大小相等
                                         GoTo down_length_eq
                                     End If
@@ -283,6 +285,8 @@ Public Class MuilteDownload
                                     If rang_statr > rang_end Then GoTo down_length_eq '如果超过结尾了就跳出
                                     httpe.AddRange(rang_statr, rang_end)
 
+                                    ' The previous reply is closed before it is replaced.
+                                    If httper IsNot Nothing Then httper.Close()
                                     httper = httpe.GetResponse
                                     ' Only 206 counts as a usable ranged reply. A chunked 302
                                     ' switches to its Location and retries without a Range.
