@@ -133,9 +133,10 @@ Public Class MuilteDownload
                 Catch ex As Exception
                     Console.WriteLine("error:95")
                 End Try
-            Return True
+            Return False
         Catch ex As Exception
             Console.WriteLine("error:96")
+            If show IsNot Nothing Then show.Abort()
         End Try
     End Function
 
@@ -176,6 +177,7 @@ Public Class MuilteDownload
         Dim rang_statr, rang_end As Long
         Dim hasData As Boolean
         Dim rd_len As Long
+        Dim rd_counted As Boolean
         Dim ContentLength As Long
         Dim to_write As Integer
         Try
@@ -196,6 +198,7 @@ Public Class MuilteDownload
                 is_302 = False
                 mod_url = url
                 is_rang = False
+                rd_counted = False
                 ' Runs up to 11 attempts for one block.
                 For index_redirect = 0 To 10  ' 循环尝试下载10次
 
@@ -233,10 +236,11 @@ Public Class MuilteDownload
 
                         rd_len = file_stream.Length
                         SyncLock xxxx
-                            ' Bytes already on disk are counted only on the first attempt, so
-                            ' retries do not add them to readcount twice.
-                            If index_redirect = 0 Then
+                            ' Bytes already on disk are counted only by the first attempt that opens
+                            ' the part, so retries do not add them to readcount twice.
+                            If Not rd_counted Then
                                 readcount = readcount + rd_len
+                                rd_counted = True
                             End If
                         End SyncLock
 
@@ -365,6 +369,9 @@ down_start:
 
                                 End If
                             Else
+                                ' A reply that ends before its Content-Length was cut off, so the
+                                ' attempt fails and the next one resumes the part.
+                                If to_write < httper.ContentLength Then Throw New IOException("Reply ended early for " & filename)
                                 Exit While
                             End If
                         End While

@@ -54,14 +54,16 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
-    Public Sub PlainAnswerOrMissingFileFailsAndSavesNothing()
+    Public Sub FailedDownloadReturnsFalseStopsItsSpeedThreadAndSavesNothing()
         Using server As New RangeServer(RandomBytes(MB))
-            server.Plain = True
-            For Each url As String In {server.url, server.url & "-missing"}
+            ' A plain 200, a missing file, and a join into a folder that does not exist.
+            For Each c In {Tuple.Create(True, "", "saved.bin"), Tuple.Create(False, "-missing", "saved.bin"), Tuple.Create(False, "", "missing/saved.bin")}
+                server.Plain = c.Item1
                 Dim tempdir As String = NewTempdir()
-                Dim savepath As String = tempdir & "saved.bin"
-                Assert.False(Fetch(url, savepath, tempdir))
-                Assert.False(File.Exists(savepath))
+                Dim md As New MuilteDownload(tempdir & c.Item3, New CookieCollection, server.url & c.Item2, Nothing, tempdir)
+                Assert.False(md.MuilteDownloadThread())
+                Assert.False(File.Exists(tempdir & c.Item3))
+                Assert.True(md.show Is Nothing OrElse md.show.Join(5000))
                 Directory.Delete(tempdir, True)
             Next
         End Using
@@ -75,11 +77,17 @@ Public Class DownloadTests
         File.WriteAllBytes(tempdir & "tmp0", data.Take(MB).ToArray())
         File.WriteAllBytes(tempdir & "tmp1", data.Skip(4 * MB).Take(4 * MB).ToArray())
         Using server As New RangeServer(data)
+            ' The first request for the partial part fails, so its bytes are found on a retry. The
+            ' last block's reply is cut off halfway, so a retry resumes it.
+            server.FailOnce = "bytes=0-4194303"
+            server.CutOnce = "bytes=8388608-10485759"
             Assert.True(Fetch(server.url, savepath, tempdir))
             Dim ranges = server.Ranged.Select(Function(h) h("Range")).ToList()
             Assert.Contains("bytes=1048576-4194303", ranges)
+            Assert.Contains("bytes=9437184-10485759", ranges)
         End Using
         Assert.Equal(data, File.ReadAllBytes(savepath))
+        Assert.False(Directory.Exists(tempdir))
         File.Delete(savepath)
     End Sub
 

@@ -3,11 +3,15 @@ Imports System.Collections.Specialized
 ''' <summary>
 ''' A small HTTP server on 127.0.0.1 that serves data at /file, answering a Range with 206, or
 ''' with a plain 200 when Plain is set. Any other path answers 404. Ranged requests' headers are kept.
+''' A request whose Range equals FailOnce answers 503, once; one whose Range equals CutOnce gets half
+''' its body before the connection is dropped, once.
 ''' </summary>
 Public Class RangeServer
     Implements IDisposable
     Public data() As Byte
     Public Plain As Boolean
+    Public FailOnce As String
+    Public CutOnce As String
     Public Ranged As New List(Of NameValueCollection)
     Public url As String
     Private listener As New HttpListener
@@ -41,6 +45,12 @@ Public Class RangeServer
                     Ranged.Add(New NameValueCollection(ctx.Request.Headers))
                 End SyncLock
             End If
+            If range IsNot Nothing AndAlso range = FailOnce Then
+                FailOnce = Nothing
+                ctx.Response.StatusCode = 503
+                ctx.Response.Close()
+                Return
+            End If
             If range IsNot Nothing AndAlso Not Plain Then
                 Dim ends() As String = range.Substring("bytes=".Length).Split("-"c)
                 first = ends(0)
@@ -49,6 +59,12 @@ Public Class RangeServer
                 ctx.Response.AddHeader("Content-Range", "bytes " & first & "-" & last & "/" & data.Length)
             End If
             ctx.Response.ContentLength64 = last - first + 1
+            If range IsNot Nothing AndAlso range = CutOnce Then
+                CutOnce = Nothing
+                ctx.Response.OutputStream.Write(data, first, (last - first + 1) \ 2)
+                ctx.Response.Abort()
+                Return
+            End If
             ctx.Response.OutputStream.Write(data, first, last - first + 1)
             ctx.Response.Close()
         Catch ex As Exception
