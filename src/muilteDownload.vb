@@ -157,7 +157,7 @@ Public Class MuilteDownload
         End While
     End Sub
 
-    Dim xxxx As New Object
+    Dim locker As New Object
     Dim al As New ArrayList()
     Dim mapindex As Integer
     Function MultiDownload(ByVal m As System.Threading.AutoResetEvent) As Boolean
@@ -183,7 +183,7 @@ Public Class MuilteDownload
         Try
             hasData = False
             While True
-                SyncLock xxxx
+                SyncLock locker
                     ' Once download is False, no thread takes a new block.
                     If mapindex >= blockcount Or download = False Then '唯一一个退出线程的地方
                         xret = True
@@ -235,7 +235,7 @@ Public Class MuilteDownload
                         End If
 
                         rd_len = file_stream.Length
-                        SyncLock xxxx
+                        SyncLock locker
                             ' Bytes already on disk are counted only by the first attempt that opens
                             ' the part, so retries do not add them to readcount twice.
                             If Not rd_counted Then
@@ -260,7 +260,7 @@ Public Class MuilteDownload
                                         If httper IsNot Nothing Then httper.Close()
                                         File.Delete(filename)
                                         file_stream = New FileStream(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
-                                        SyncLock xxxx
+                                        SyncLock locker
                                             readcount = readcount - rd_len
                                         End SyncLock
                                         rd_len = 0
@@ -349,7 +349,7 @@ down_start:
                             If ContentLength = -1 Then ContentLength = blocksize
                             ' The read size is capped so to_write never passes ContentLength.
                             rd_len = httper.GetResponseStream.Read(buf, 0, Math.Min(buf.Length, ContentLength - to_write))
-                            SyncLock xxxx
+                            SyncLock locker
                                 readcount = readcount + rd_len
                                 seekcount = seekcount + rd_len
                                 to_write = to_write + rd_len
