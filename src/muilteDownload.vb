@@ -164,8 +164,8 @@ Public Class MuilteDownload
         Dim xret As Boolean = False
         Dim filename As String '保存的临时的文件名称
         Dim mod_url As String ' 当前请求的地址
-        Dim is_rang As Boolean
-        Dim is_302 As Boolean
+        Dim is_chunked As Boolean
+        Dim is_206 As Boolean
         Dim index As Integer ' 当前临时文件名称
         Dim file_stream As FileStream ' 文件读写流
         Dim httpe As HttpWebRequest  ' http 请求
@@ -195,9 +195,9 @@ Public Class MuilteDownload
                         mapindex = mapindex + 1
                     End If
                 End SyncLock
-                is_302 = False
+                is_206 = False
                 mod_url = url
-                is_rang = False
+                is_chunked = False
                 rd_counted = False
                 ' Runs up to 11 attempts for one block.
                 For index_redirect = 0 To 10  ' 循环尝试下载10次
@@ -208,7 +208,7 @@ Public Class MuilteDownload
                         file_stream = Nothing
                         hp = New HttpProc(mod_url, cl)
                         httpe = hp.CreateRequest
-                        If Not is_rang Then
+                        If Not is_chunked Then
                             ' The range is inclusive. For example, block 2 of a 10 MB file is
                             ' bytes 8388608 to 10485759.
                             httpe.AddRange(index * blocksize, index * blocksize + Math.Min(modblock(index), blocksize) - 1)
@@ -224,7 +224,7 @@ Public Class MuilteDownload
                         httper = httpe.GetResponse
 
                         filename = tempdir & "tmp" & index
-                        If Not is_rang Then
+                        If Not is_chunked Then
                             ' OpenOrCreate keeps a partial part so it can be resumed from its
                             ' current length.
                             file_stream = New FileStream(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
@@ -295,13 +295,13 @@ Public Class MuilteDownload
                                     ' Only 206 counts as a usable ranged reply. A chunked 302
                                     ' switches to its Location and retries without a Range.
                                     If httper.StatusCode = HttpStatusCode.PartialContent Then
-                                        is_302 = True
+                                        is_206 = True
                                         Exit For
                                     ElseIf httper.StatusCode = HttpStatusCode.Found AndAlso httper.Headers.Item("Transfer-Encoding") = "chunked" Then
                                         ' A second chunked redirect is read as it is instead of
                                         ' following it again.
-                                        If is_rang Then GoTo down_start
-                                        is_rang = True
+                                        If is_chunked Then GoTo down_start
+                                        is_chunked = True
                                         mod_url = httper.Headers.Item("Location")
                                         Continue For ' 继续尝试
                                     Else
@@ -322,18 +322,18 @@ Public Class MuilteDownload
                             file_stream.Seek(0, SeekOrigin.End)
                             '判断文件是否能读取
                             If httper.StatusCode = HttpStatusCode.PartialContent Then
-                                is_302 = True
+                                is_206 = True
 
                             ElseIf httper.StatusCode = HttpStatusCode.Found AndAlso httper.Headers.Item("Transfer-Encoding") = "chunked" Then
-                                If is_rang Then GoTo down_start
-                                is_rang = True
+                                If is_chunked Then GoTo down_start
+                                is_chunked = True
                                 mod_url = httper.Headers.Item("Location")
                                 Continue For ' 继续尝试
                             End If
                         End If
                         ' Any other status ends this worker and fails the whole download instead
                         ' of retrying.
-                        If is_302 = False Then
+                        If is_206 = False Then
                             xret = False
                             Exit While
                         End If
