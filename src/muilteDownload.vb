@@ -172,9 +172,9 @@ Public Class MuilteDownload
         Dim httper As HttpWebResponse 'http 返回
         Dim buf() As Byte '数据缓冲区
         Dim hp As HttpProc
-        Dim index_redirect As Integer
+        Dim attempt As Integer
         Dim i As Integer
-        Dim rang_statr, rang_end As Long
+        Dim range_start, range_end As Long
         Dim hasData As Boolean
         Dim rd_len As Long
         Dim rd_counted As Boolean
@@ -200,7 +200,7 @@ Public Class MuilteDownload
                 is_chunked = False
                 rd_counted = False
                 ' Runs up to 11 attempts for one block.
-                For index_redirect = 0 To 10  ' 循环尝试下载10次
+                For attempt = 0 To 10  ' 循环尝试下载10次
 
                     httpe = Nothing
                     httper = Nothing
@@ -281,13 +281,13 @@ Public Class MuilteDownload
                                     httpe.Timeout = 5000
                                     ' Resume right after the bytes already on disk. For example,
                                     ' index 1 with 1 MB saved asks for 5242880 to 8388607.
-                                    rang_statr = index * blocksize + rd_len
+                                    range_start = index * blocksize + rd_len
 
-                                    rang_end = index * blocksize + Math.Min(modblock(index), blocksize) - 1
+                                    range_end = index * blocksize + Math.Min(modblock(index), blocksize) - 1
                                     ' A start past the block's end means the part is already
                                     ' complete.
-                                    If rang_statr > rang_end Then GoTo down_length_eq '如果超过结尾了就跳出
-                                    httpe.AddRange(rang_statr, rang_end)
+                                    If range_start > range_end Then GoTo down_length_eq '如果超过结尾了就跳出
+                                    httpe.AddRange(range_start, range_end)
 
                                     ' The previous reply is closed before it is replaced.
                                     If httper IsNot Nothing Then httper.Close()
