@@ -39,7 +39,6 @@ Public Class MuilteDownload
         '创建临时目录设为隐藏
         If Not IO.Directory.Exists(tempdir) Then IO.Directory.CreateDirectory(tempdir)
         SetAttr(tempdir, FileAttribute.Hidden)
-        Dim savefilepath As String '保存文件路径
         Dim httpe As HttpWebRequest '请求request
         Dim httper As HttpWebResponse '请求response
         Dim hp As HttpProc ' 封装的webtool
@@ -94,10 +93,9 @@ Public Class MuilteDownload
                 show.Abort()
                 Return False
             End If
-            savefilepath = savepath
             ' Parts are appended below, so an existing file must go first or the new data would be
             ' added after it.
-            If File.Exists(savefilepath) Then File.Delete(savefilepath) ' 如果目标文件存在就删除
+            If File.Exists(savepath) Then File.Delete(savepath) ' 如果目标文件存在就删除
             Dim filename As String
             ' 复制临时文件按顺序合并,这里有可能的文件比较大文件比较多,8G效率不高
             For j = 0 To modblock.Length - 1
@@ -106,17 +104,16 @@ Public Class MuilteDownload
                 filename = String.Format(tempdir + "tmp{0}", j)
                 ' Parts are appended in index order. Each part is read whole into memory, up to
                 ' one block at a time.
-                My.Computer.FileSystem.WriteAllBytes(savefilepath, My.Computer.FileSystem.ReadAllBytes(filename), True)
+                My.Computer.FileSystem.WriteAllBytes(savepath, My.Computer.FileSystem.ReadAllBytes(filename), True)
                 File.Delete(filename)
             Next
 
             show.Abort()
                 ' 下载完成了判断一下文件大小是否相等
                 Try
-                    Dim reg_file As New FileInfo(savefilepath)
                 ' readcount holds the bytes found on disk plus the bytes received, so it should
                 ' equal the joined file's size.
-                If reg_file.Length = readcount Then
+                If New FileInfo(savepath).Length = readcount Then
                     Try
                         My.Computer.FileSystem.DeleteDirectory(tempdir, FileIO.DeleteDirectoryOption.DeleteAllContents)
                     Catch ex As Exception
@@ -364,8 +361,7 @@ down_start:
                                 ' A VB Declare sets the last Win32 error, so GetLastWin32Error
                                 ' reports why the flush failed.
                                 If Not FlushFileBuffers(file_stream.Handle) Then
-                                    Dim d = Marshal.GetLastWin32Error()
-                                    Throw New System.ComponentModel.Win32Exception(d, "Win32 FlushFileBuffers returned error for " & file_stream.Name)
+                                    Throw New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error(), "Win32 FlushFileBuffers returned error for " & file_stream.Name)
 
                                 End If
                             Else
@@ -415,7 +411,7 @@ down_length_eq:
         End If
         ' Always signal, even after a failure, or the WaitOne loop in MuilteDownloadThread would
         ' block forever.
-        If Not m Is Nothing Then m.[Set]()
+        If Not m Is Nothing Then m.Set()
 
     End Function
 End Class
